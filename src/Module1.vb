@@ -203,7 +203,7 @@ Module Module1
             WriteLog(userId, "Update Server state")
             UpdateState("onbuild", userId, packageName, "", "", appName, appVer, Nothing, strSize, strDate)
 
-            storeRoot = storeRoot & "\user\store"
+            storeRoot = Path.Combine(storeRoot, "user", "store")
             WriteLog(userId, "storeRoot: " & storeRoot)
             Dim appsDir = Path.Combine(storeRoot, userId, "apps")
             Dim bundleDir = Path.Combine(appsDir, packageName)
