@@ -506,8 +506,9 @@ Module Module1
                 process.StartInfo.RedirectStandardError = True
                 process.StartInfo.UseShellExecute = False
                 process.Start()
+                Dim stdErrRead = process.StandardError.ReadToEndAsync()
                 Dim stdOut As String = process.StandardOutput.ReadToEnd()
-                Dim stdErr As String = process.StandardError.ReadToEnd()
+                Dim stdErr As String = stdErrRead.Result
                 If waitFor = 0 Then
                     process.WaitForExit()
                 Else

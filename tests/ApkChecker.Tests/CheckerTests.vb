@@ -36,3 +36,12 @@ Public Class ManifestReaderTests
         Assert.Null(Parse("<activity android:name="".MainActivity""/>"))
     End Sub
 End Class
+
+Public Class CommandWithOutputTests
+    <Fact>
+    Public Sub ReadsAToolThatWritesMuchToStandardError()
+        Dim command = Task.Run(Function() Module1.CommandWithOutput("sh", "-c ""head -c 200000 /dev/zero | tr '\0' x >&2; echo done""", 10000))
+        Assert.True(command.Wait(30000))
+        Assert.Equal("done" & vbLf & New String("x"c, 200000), command.Result)
+    End Sub
+End Class
