@@ -9,8 +9,8 @@ Imports System.Text
 
 Module Module1
     Dim currentpackagename As String = Nothing
-    Dim currentuerid As String = Nothing
-    Dim currentapkPath As String = Nothing
+    Dim currentuserid As String = Nothing
+    Dim currentapkDir As String = Nothing
     Private ReadOnly PngDensities As String() = {"mdpi", "hdpi", "xhdpi", "xxhdpi", "xxxhdpi"}
     Private needclean As Boolean = False
     Dim ServerApi_StoreState As String = "http://localhost/pelnobex/private/storeapp_state.php"
@@ -42,10 +42,10 @@ Module Module1
             If Not needclean Then
                 Return
             End If
-            If String.IsNullOrWhiteSpace(currentapkPath) Then
+            If String.IsNullOrWhiteSpace(currentapkDir) Then
                 Return
             End If
-            ScheduleSafeDelete(currentapkPath)
+            ScheduleSafeDelete(currentapkDir)
         Catch
             ' لا نعمل crash أثناء الإغلاق
         End Try
@@ -75,9 +75,9 @@ Module Module1
             End If
             Dim rawApkPath As String = args(0)
             Try
-                currentapkPath = Path.GetDirectoryName(Path.GetFullPath(rawApkPath))
+                currentapkDir = Path.GetDirectoryName(Path.GetFullPath(rawApkPath))
             Catch
-                currentapkPath = Nothing
+                currentapkDir = Nothing
             End Try
 
             Dim userId As String = args(1).Trim()
@@ -104,7 +104,7 @@ Module Module1
                 Return
             End If
 
-            currentuerid = userId
+            currentuserid = userId
             If Not Path.IsPathRooted(rawApkPath) Then
                 rawApkPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, rawApkPath)
             End If
@@ -278,15 +278,15 @@ Module Module1
             Dim iconUrl As String = ToWebPath(iconPath, rootPath)
             Dim relativeBundleDir = ToRelativePath(bundleDir, rootPath)
             relativeBundleDir = relativeBundleDir.Trim("\"c)
-            Dim result1 = "OK|" & packageName & "|" & main_activityPath & "|" & appVer & "|" & appName & "|" & strSize & "|" & strDate & "|" & iconUrl & "|" & relativeBundleDir
+            Dim okLine = "OK|" & packageName & "|" & main_activityPath & "|" & appVer & "|" & appName & "|" & strSize & "|" & strDate & "|" & iconUrl & "|" & relativeBundleDir
 
-            WriteLog(userId, $"SUCCESS: {result1}")
-            Console.WriteLine(result1)
+            WriteLog(userId, $"SUCCESS: {okLine}")
+            Console.WriteLine(okLine)
             UpdateState("finished", userId, packageName, relativeBundleDir, iconUrl, appName, appVer, main_activityPath, strSize, strDate)
             Environment.ExitCode = 0
         Catch ex As Exception
-            If currentuerid IsNot Nothing Then
-                UpdateState("failed", currentuerid, If(currentpackagename Is Nothing, "com.unkown", currentpackagename), Nothing, Nothing, Nothing, Nothing, Nothing)
+            If currentuserid IsNot Nothing Then
+                UpdateState("failed", currentuserid, If(currentpackagename Is Nothing, "com.unkown", currentpackagename), Nothing, Nothing, Nothing, Nothing, Nothing)
             End If
             Console.WriteLine("ERR|" & CleanOneLine(ex.Message))
             Environment.ExitCode = 1
@@ -445,8 +445,8 @@ Module Module1
             If Not String.IsNullOrWhiteSpace(iconName) Then
                 Dim iconExtracted As Boolean = False
                 Dim listOutput As String = CommandWithOutput(sevenZipPath, $"l {QuoteArg(apkPath)}", 10000)
-                Dim lines2 As String() = listOutput.Split(New String() {vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
-                For Each line As String In lines2
+                Dim listLines As String() = listOutput.Split(New String() {vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                For Each line As String In listLines
                     If line.Contains("res\") AndAlso line.EndsWith(iconName, StringComparison.OrdinalIgnoreCase) Then
                         Dim parts As String() = line.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
                         Dim path As String = parts(parts.Length - 1)
@@ -566,7 +566,7 @@ Module Module1
         Return Tuple.Create(zipPath, decompileDir)
     End Function
 
-    Public Function FindMainActivity(ByVal TheApkPath As String, ByVal packageName As String, ByVal mainActivity As String) As String
+    Public Function FindMainActivity(ByVal decompiledDir As String, ByVal packageName As String, ByVal mainActivity As String) As String
         If String.IsNullOrWhiteSpace(mainActivity) Then
             Return Nothing
         End If
@@ -580,7 +580,7 @@ Module Module1
         Next
 
         For Each folder As String In smaliFolders
-            Dim fullFolder As String = Path.Combine(TheApkPath, folder)
+            Dim fullFolder As String = Path.Combine(decompiledDir, folder)
             If Not Directory.Exists(fullFolder) Then
                 Continue For
             End If
