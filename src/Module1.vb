@@ -302,7 +302,7 @@ Module Module1
             If Not fullPath.ToLower().Contains("\temp_uploads\") Then Return
             Dim folderName As String = Path.GetFileName(fullPath)
             ' السماح بالأرقام + _apk_ + md5 فقط
-            If Not System.Text.RegularExpressions.Regex.IsMatch(folderName, "^[0-9]+_apk_[a-f0-9\.]+$") Then
+            If Not Regex.IsMatch(folderName, "^[0-9]+_apk_[a-f0-9\.]+$") Then
                 Return
             End If
             If fullPath.Length < 20 Then
@@ -550,7 +550,7 @@ Module Module1
 
         Directory.CreateDirectory(decompileDir)
         Dim args As String = "-jar " & QuoteArg(apktoolPath) & " d " & QuoteArg(apkPath) & " -o " & QuoteArg(decompileDir) & " -f"
-        Dim output = CommandWithOutput("java", args, 180000)
+        CommandWithOutput("java", args, 180000)
 
         Dim manifestPath As String = Path.Combine(decompileDir, "AndroidManifest.xml")
         If Not File.Exists(manifestPath) Then
